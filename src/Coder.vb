@@ -1,6 +1,10 @@
 Imports System.Text.RegularExpressions
 
 Public Class Coder
+    Shared Sub New()
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+    End Sub
+
 #Region "called by Outside...."
 
     ''' <summary>
@@ -106,7 +110,7 @@ Public Class Coder
                 intOutlen += 1
             End If
         Next
-        Dim strval As String = System.Text.Encoding.UTF7.GetString(ReturnByte)
+        Dim strval As String = System.Text.Encoding.Latin1.GetString(ReturnByte)
         QPDecode = strval.Trim(Chr(0))
     End Function
 

@@ -84,7 +84,7 @@ Public Class DecodeUuencode
         Dim strReg As String
 
         strReg = "begin\s*\S*\s*(?<FileName>.*?)\r\n(?<body>.*?)(\r\n\`\s*\r\nend|\r\n\s*\r\nend)"
-        Return Regex.IsMatch(p_RawData, strReg, RegexOptions.IgnoreCase + RegexOptions.Compiled + RegexOptions.Singleline)
+        Return Regex.IsMatch(p_RawData, strReg, RegexOptions.IgnoreCase Or RegexOptions.Compiled Or RegexOptions.Singleline)
 
     End Function
 

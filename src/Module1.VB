@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-Module Module1
+Public Module Module1
     Public Function GetEncoding(ByVal fHeader As String) As String
         GetEncoding = Regex.Match(fHeader & vbCrLf, "Content-Transfer-Encoding\s*\:\s*(?<back>\S*?)[\s\n\;]", RegexOptions.IgnoreCase Or _
                             RegexOptions.Multiline Or RegexOptions.Singleline).Groups.Item("back").Value

@@ -1,4 +1,7 @@
 Public Class qqCharSet
+    Shared Sub New()
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+    End Sub
     Private Function isAscii(ByVal strText As String) As Boolean
         Dim bytContent() As Byte = System.Text.Encoding.ASCII.GetBytes(strText)
         Dim strOut As String = System.Text.Encoding.ASCII.GetString(bytContent)
