@@ -40,17 +40,22 @@ Public Class Coder
             Dim tmpstr As String
             Dim strbuilder As New System.Text.StringBuilder
             Dim intHeaderCount As Integer = 0
+            Dim intLast As Integer = 0
             Do While mc.Success
+                '词前的普通文本按原位置保留；两个编码词之间只有空白时去掉
+                tmpstr = fHeader.Substring(intLast, mc.Index - intLast)
+                If intHeaderCount = 0 Or tmpstr.Trim <> "" Then strbuilder.Append(tmpstr)
 
                 intHeaderCount = intHeaderCount + 1
                 strEncoding = mc.Groups("strEncode").Value
                 tmpstr = mc.Groups("strback").Value
                 strbuilder.Append(GetDecoded(strEncoding, tmpstr))
+                intLast = mc.Index + mc.Length
 
                 mc = mc.NextMatch
             Loop
             Dim strNormal As String
-            strNormal = Regex.Replace(fHeader, strReg, "", RegexOptions.IgnoreCase Or RegexOptions.Compiled Or RegexOptions.Singleline)
+            strNormal = fHeader.Substring(intLast)
             If intHeaderCount > 0 Then
                 strNormal = strbuilder.ToString() & strNormal
                 strNormal = Replace(strNormal, """", "") '推掉双引号
@@ -75,8 +80,8 @@ Public Class Coder
         If fstr = "" Then Return ""
         Dim strReturn As String = ""
         If fEncoding.ToLower.Trim = "q" Then
-            strReturn = Coder.QPDecode(fstr)
-            strReturn = Replace(strReturn, "_", " ")
+            strReturn = Replace(fstr, "_", " ")
+            strReturn = Coder.QPDecode(strReturn)
         ElseIf fEncoding.ToLower.Trim = "b" Then
             strReturn = Coder.Base64Decode(fstr)
         End If
@@ -97,7 +102,7 @@ Public Class Coder
         Dim i As Integer
         For i = 0 To arrChar.Length - 1
             tmpByte = arrChar(i)
-            If tmpByte = Asc("=") Then
+            If tmpByte = Asc("=") And i < arrChar.Length - 2 Then
                 i = i + 1
                 strNewChar1 = arrChar(i)
                 i = i + 1
@@ -119,7 +124,7 @@ Public Class Coder
         Dim bachar As Byte
         Dim mystringbuilder As New System.Text.StringBuilder
         For Each bachar In arrBytes
-            mystringbuilder.Append(Chr(bachar))
+            mystringbuilder.Append(ChrW(bachar))
         Next
         Base64Decode = mystringbuilder.ToString
     End Function
@@ -193,7 +198,7 @@ Public Class Coder
             End If
             mbyte = myByte(i)
             bytetmp = mbyte
-            If bytetmp < 33 Or bytetmp = 61 Or bytetmp > 126 Then
+            If bytetmp < 33 Or bytetmp = 61 Or bytetmp = 63 Or bytetmp = 95 Or bytetmp > 126 Then
                 If bytetmp = 10 Or bytetmp = 13 Then
                     strBuilder.Append(Chr(bytetmp))
                     outLen = 0

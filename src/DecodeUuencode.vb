@@ -112,7 +112,6 @@ Public Class DecodeUuencode
     '输入uu编码的字串，和要生成文件的全路径，生成附件
     Public Sub DecodeToFile(ByVal P_UUstring As String, ByVal p_FullFileName As String)
         Dim strin, strOut As String
-        Dim objStream As Stream = New FileStream(p_FullFileName, FileMode.OpenOrCreate, FileAccess.ReadWrite)
         Dim arrOutBuf(3), arrInBuf(2) As Byte
         Dim intOutBufPtr As Integer = 0
         Dim intEncodedLen, intLineCount As Integer
@@ -159,6 +158,7 @@ Public Class DecodeUuencode
             Next
             intOutBufPtr = 0
         Loop
+        Dim objStream As Stream = New FileStream(p_FullFileName, FileMode.Create, FileAccess.ReadWrite)
         objStream.Write(arrDecoded, 0, intDecodedLen)
         objStream.Close()
     End Sub

@@ -180,8 +180,8 @@ Public Class MsgToPost
 
             'included non ascii character
             If isAscii(testFromEmail) = False Then
-                ' The whole value, address included, is encoded when any part is non-ASCII.
-                testFromEmail = Coder.QPEncodeHeader(testFromEmail, "UTF-8")
+                ' Only the name is encoded, as a word outside the quotes, so the address stays readable.
+                testFromEmail = Coder.QPEncodeHeader(m_FromName, "UTF-8") & " " & m_FromEmail
             End If
         End If
         Dim mHeaders As String
@@ -195,8 +195,9 @@ Public Class MsgToPost
         mHeaders = mHeaders & "Subject: " & m_Subject & ChrW(13) & ChrW(10)
     
 
-        ' "zz" gives only the signed hour offset, so "+02" plus "00" becomes "+0200".
-        mHeaders = mHeaders & "Date: " & Now.ToString("ddd, d MMM yyyy HH:mm:ss zz") & "00" & ChrW(13) & ChrW(10)
+        ' English names whatever the culture; "zzz" gives "+05:30", which the header writes "+0530".
+        m_strDate = Now.ToString("ddd, d MMM yyyy HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture)
+        mHeaders = mHeaders & "Date: " & m_strDate.Remove(m_strDate.Length - 3, 1) & ChrW(13) & ChrW(10)
 
         'news groups
         mHeaders = mHeaders & "Newsgroups: " & m_NewsGroup & ChrW(13) & ChrW(10)

@@ -30,6 +30,7 @@ Public Class DecodeUuencodeTests
     <Fact>
     Public Sub DecodeUUStringWritesToFullFileNameWhenNotSavingToFolder()
         Dim target As String = Path.Combine(folder, "chosen.dat")
+        File.WriteAllText(target, "an older and longer file")
         Dim uu As New DecodeUuencode()
         uu.SaveToFolder = False
         uu.FullFileName = target

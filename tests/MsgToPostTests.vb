@@ -33,11 +33,28 @@ Public Class MsgToPostTests
         msg.MessageId = "<m@example.org>"
         msg.TextContent = "né"
         Dim article As String = msg.MsgData()
-        Assert.Contains("From: =?UTF-8?Q?""Zo=C3=AB""<z@example.org>?=" & vbCrLf, article)
+        Assert.Contains("From: =?UTF-8?Q?Zo=C3=AB?= <z@example.org>" & vbCrLf, article)
         Assert.Contains("Subject: =?UTF-8?Q?caf=C3=A9?=" & vbCrLf, article)
         Assert.Contains("Message-ID: <m@example.org>" & vbCrLf, article)
         Assert.DoesNotContain("References:", article)
         Assert.EndsWith("Content-transfer-encoding: Quoted-Printable" & vbCrLf & vbCrLf & "n=C3=A9" & vbCrLf & "." & vbCrLf, article)
+    End Sub
+
+    <Fact>
+    Public Sub MsgDataWritesTheDateInEnglishWithTheWholeOffset()
+        Dim tz As String = Environment.GetEnvironmentVariable("TZ")
+        Dim culture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Environment.SetEnvironmentVariable("TZ", "Asia/Kolkata")
+        TimeZoneInfo.ClearCachedData()
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim lines() As String = Split(New MsgToPost().MsgData(), vbCrLf)
+            Assert.Matches("^Date: [A-Z][a-z]{2}, \d{1,2} [A-Z][a-z]{2} \d{4} \d\d:\d\d:\d\d \+0530$", lines(2))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+            Environment.SetEnvironmentVariable("TZ", tz)
+            TimeZoneInfo.ClearCachedData()
+        End Try
     End Sub
 
     <Fact>
