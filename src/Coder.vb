@@ -93,8 +93,8 @@ Public Class Coder
         Dim strReg As String = "\=\W*\n"
         Dim strNewStr As String
         strNewStr = Regex.Replace(fstrInput, strReg, "", RegexOptions.Compiled Or RegexOptions.Singleline)
-        Dim strNewChar1, strNewChar2 As Integer
-        Dim ReturnByte(CInt(strNewStr.Length)) As Byte
+        Dim intHexChar1, intHexChar2 As Integer
+        Dim ReturnByte(strNewStr.Length) As Byte
         Dim intOutlen As Integer = 0
         Dim arrChar As Byte() = System.Text.Encoding.ASCII.GetBytes(strNewStr)
         Dim tmpByte As Integer
@@ -104,10 +104,10 @@ Public Class Coder
             tmpByte = arrChar(i)
             If tmpByte = Asc("=") And i < arrChar.Length - 2 Then
                 i = i + 1
-                strNewChar1 = arrChar(i)
+                intHexChar1 = arrChar(i)
                 i = i + 1
-                strNewChar2 = arrChar(i)
-                tmpInt = CInt(Val("&H" & Chr(strNewChar1).ToString & Chr(strNewChar2).ToString))
+                intHexChar2 = arrChar(i)
+                tmpInt = CInt(Val("&H" & Chr(intHexChar1) & Chr(intHexChar2)))
                 ReturnByte(intOutlen) = CByte(tmpInt)
                 intOutlen += 1
             Else
@@ -115,18 +115,17 @@ Public Class Coder
                 intOutlen += 1
             End If
         Next
-        Dim strval As String = System.Text.Encoding.Latin1.GetString(ReturnByte)
-        QPDecode = strval.Trim(Chr(0))
+        QPDecode = System.Text.Encoding.Latin1.GetString(ReturnByte).Trim(Chr(0))
     End Function
 
     Public Shared Function Base64Decode(ByVal fInput As String) As String
         Dim arrBytes As Byte() = System.Convert.FromBase64String(fInput)
-        Dim bachar As Byte
-        Dim mystringbuilder As New System.Text.StringBuilder
-        For Each bachar In arrBytes
-            mystringbuilder.Append(ChrW(bachar))
+        Dim bytValue As Byte
+        Dim strBuilder As New System.Text.StringBuilder
+        For Each bytValue In arrBytes
+            strBuilder.Append(ChrW(bytValue))
         Next
-        Base64Decode = mystringbuilder.ToString
+        Base64Decode = strBuilder.ToString
     End Function
 
     Public Shared Function QPEncode(ByVal strInput As String) As String
@@ -141,15 +140,13 @@ Public Class Coder
         Dim myByte As Byte()
         '直接使用Ascii ＝=127之间的，其他的转换为=XX
         myByte = System.Text.Encoding.UTF8.GetBytes(strInput)
-        Dim mbyte As Byte
 
         For i = 0 To myByte.Length - 1
             If outLen > intLinelen Then
                 strBuilder.Append("=" & vbCrLf)
                 outLen = 0
             End If
-            mbyte = myByte(i)
-            bytetmp = mbyte
+            bytetmp = myByte(i)
             If bytetmp < 33 Or bytetmp = 61 Or bytetmp > 126 Then
                 If bytetmp = 10 Or bytetmp = 13 Then
                     strBuilder.Append(Chr(bytetmp))
@@ -158,7 +155,7 @@ Public Class Coder
                     If bytetmp = 9 Or bytetmp = 32 Then
                         strBuilder.Append(Chr(bytetmp))
                     Else
-                        hexstr = Hex(bytetmp).ToUpper
+                        hexstr = Hex(bytetmp)
                         If hexstr.Length = 1 Then hexstr = "0" & hexstr
                         strBuilder.Append("=" & hexstr)
                         outLen = outLen + 3
@@ -180,7 +177,6 @@ Public Class Coder
     Public Shared Function QPEncodeHeader(ByVal fstrInput As String, ByVal fCharSet As String) As String
         Dim bytetmp As Integer
         Dim hexstr As String = ""
-        Dim strOut As String
         Dim i, outLen, intLinelen As Integer
         Dim strBuilder As New System.Text.StringBuilder
         outLen = 0
@@ -189,23 +185,20 @@ Public Class Coder
         Dim myByte As Byte()
         '直接使用Ascii ＝=127之间的，其他的转换为=XX
         myByte = System.Text.Encoding.UTF8.GetBytes(fstrInput)
-        Dim mbyte As Byte
-        Dim arrStr() As String
         For i = 0 To myByte.Length - 1
             If outLen > intLinelen Then
                 strBuilder.Append("?=" & "   " & "=?" & fCharSet & "?Q?")
                 outLen = 0
             End If
-            mbyte = myByte(i)
-            bytetmp = mbyte
+            bytetmp = myByte(i)
             If bytetmp < 33 Or bytetmp = 61 Or bytetmp = 63 Or bytetmp = 95 Or bytetmp > 126 Then
                 If bytetmp = 10 Or bytetmp = 13 Then
                     strBuilder.Append(Chr(bytetmp))
                     outLen = 0
                 Else
-                    hexstr = Hex(bytetmp).ToUpper
+                    hexstr = Hex(bytetmp)
                     If hexstr.Length = 1 Then hexstr = "0" & hexstr
-                    If hexstr.ToString = "20" Then
+                    If hexstr = "20" Then
                         strBuilder.Append("_")
                         outLen = outLen + 1
                     Else
@@ -221,10 +214,7 @@ Public Class Coder
 
         strBuilder.Replace(vbTab & vbCrLf, vbTab & "=" & vbCrLf & vbCrLf)
         strBuilder.Replace(" " & vbCrLf, " =" & vbCrLf & vbCrLf)
-        strOut = strBuilder.ToString
-        arrStr = New String() {"=?", fCharSet, "?Q?", strOut, "?="}
-        strOut = String.Concat(arrStr)
-        Return strOut
+        Return "=?" & fCharSet & "?Q?" & strBuilder.ToString & "?="
     End Function
 #End Region
 
