@@ -98,12 +98,10 @@ Public Class MsgToPost
     End Property
 
    
-    Private Function DoubDots(ByVal strHtml2 As String) As String
+    Private Function DoubDots(ByVal strArticle As String) As String
 
-        Dim strHtml3 As String = strHtml2
         ' The first line is always the From header, so only dots after a CRLF can start a line.
-        strHtml3 = Replace(strHtml3, ChrW(13) & ChrW(10) & ".", ChrW(13) & ChrW(10) & "..")
-        Return strHtml3
+        Return Replace(strArticle, vbCrLf & ".", vbCrLf & "..")
 
     End Function
 
@@ -114,7 +112,7 @@ Public Class MsgToPost
         If strValue Is Nothing Then
             Return strValue
         End If
-        Return strValue.Replace(ChrW(13), " ").Replace(ChrW(10), " ")
+        Return strValue.Replace(vbCr, " ").Replace(vbLf, " ")
 
     End Function
 
@@ -123,10 +121,10 @@ Public Class MsgToPost
 
         ' ASCII encoding turns each non-ASCII character into "?", so the round trip differs from
         ' the input only when such characters are present.
-        Dim aa() As Byte = System.Text.Encoding.ASCII.GetBytes(strText)
-        Dim ss As String = System.Text.Encoding.ASCII.GetString(aa)
+        Dim bytContent() As Byte = System.Text.Encoding.ASCII.GetBytes(strText)
+        Dim strOut As String = System.Text.Encoding.ASCII.GetString(bytContent)
 
-        If ss = strText Then
+        If strOut = strText Then
             Return True
         Else
             Return False
@@ -170,40 +168,40 @@ Public Class MsgToPost
             m_FromEmail = "<" & m_FromEmail & ">"
         End If
 
-        Dim testFromEmail As String = m_FromEmail
+        Dim strFrom As String = m_FromEmail
 
         If m_FromName <> "" Then
             ' Gives "Name"<address> with no space. With an empty name, From is only the bracketed
             ' address and is never encoded.
-            testFromEmail = """" & m_FromName & """" & m_FromEmail
+            strFrom = """" & m_FromName & """" & m_FromEmail
 
 
             'included non ascii character
-            If isAscii(testFromEmail) = False Then
+            If isAscii(strFrom) = False Then
                 ' Only the name is encoded, as a word outside the quotes, so the address stays readable.
-                testFromEmail = Coder.QPEncodeHeader(m_FromName, "UTF-8") & " " & m_FromEmail
+                strFrom = Coder.QPEncodeHeader(m_FromName, "UTF-8") & " " & m_FromEmail
             End If
         End If
-        Dim mHeaders As String
-        mHeaders = mHeaders & "From: " & testFromEmail & ChrW(13) & ChrW(10)
+        Dim strArticle As String
+        strArticle = "From: " & strFrom & vbCrLf
 
         'subject
         'encode utf-8  qp subject
         If isAscii(m_Subject) = False Then
             m_Subject = Coder.QPEncodeHeader(m_Subject, "UTF-8")
         End If
-        mHeaders = mHeaders & "Subject: " & m_Subject & ChrW(13) & ChrW(10)
+        strArticle = strArticle & "Subject: " & m_Subject & vbCrLf
     
 
         ' English names whatever the culture; "zzz" gives "+05:30", which the header writes "+0530".
         m_strDate = Now.ToString("ddd, d MMM yyyy HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture)
-        mHeaders = mHeaders & "Date: " & m_strDate.Remove(m_strDate.Length - 3, 1) & ChrW(13) & ChrW(10)
+        strArticle = strArticle & "Date: " & m_strDate.Remove(m_strDate.Length - 3, 1) & vbCrLf
 
         'news groups
-        mHeaders = mHeaders & "Newsgroups: " & m_NewsGroup & ChrW(13) & ChrW(10)
+        strArticle = strArticle & "Newsgroups: " & m_NewsGroup & vbCrLf
        
         If m_isRef Then
-            mHeaders = mHeaders & "References: " & m_Reference & ChrW(13) & ChrW(10)
+            strArticle = strArticle & "References: " & m_Reference & vbCrLf
         End If
         ' Message-Id
 
@@ -211,32 +209,31 @@ Public Class MsgToPost
         If m_MessageId <> "" Then
             strMessageId = m_MessageId
         Else
-            Dim tt As Guid = Guid.NewGuid
             ' The GUID without dashes is 32 hex digits before the domain.
-            strMessageId = "<" & Replace(tt.ToString, "-", "") & "@" & m_Domain & ">"
+            strMessageId = "<" & Replace(Guid.NewGuid.ToString, "-", "") & "@" & m_Domain & ">"
         End If
-        mHeaders = mHeaders & "Message-ID: " & strMessageId & ChrW(13) & ChrW(10)
+        strArticle = strArticle & "Message-ID: " & strMessageId & vbCrLf
 
-        mHeaders = mHeaders & "Path: " & m_Domain & ChrW(13) & ChrW(10)
-        mHeaders = mHeaders & "X-Mailer: norvaRo .NET version 2.0 by Alex Sample" & ChrW(13) & ChrW(10)
+        strArticle = strArticle & "Path: " & m_Domain & vbCrLf
+        strArticle = strArticle & "X-Mailer: norvaRo .NET version 2.0 by Alex Sample" & vbCrLf
         If isAscii(m_TextContent) = False Then
-            mHeaders = mHeaders & "Content-type: text/plain; charset=UTF-8" & ChrW(13) & ChrW(10)
+            strArticle = strArticle & "Content-type: text/plain; charset=UTF-8" & vbCrLf
 
-            mHeaders = mHeaders & "Content-transfer-encoding: Quoted-Printable" & ChrW(13) & ChrW(10)
+            strArticle = strArticle & "Content-transfer-encoding: Quoted-Printable" & vbCrLf
             ' The blank line ends the headers; everything after it is the body.
-            mHeaders = mHeaders & ChrW(13) & ChrW(10)
+            strArticle = strArticle & vbCrLf
 
-            mHeaders = mHeaders + Coder.QPEncode(m_TextContent)
+            strArticle = strArticle & Coder.QPEncode(m_TextContent)
         Else
-            mHeaders = mHeaders & ChrW(13) & ChrW(10)
-            mHeaders = mHeaders + m_TextContent
+            strArticle = strArticle & vbCrLf
+            strArticle = strArticle & m_TextContent
         End If
        
         ' Must run after the body is added and before the terminator, or the terminator's own dot
         ' would be doubled.
-        mHeaders = DoubDots(mHeaders)
-        mHeaders = mHeaders & ChrW(13) & ChrW(10) & "." & ChrW(13) & ChrW(10)
-        MsgData = mHeaders
+        strArticle = DoubDots(strArticle)
+        strArticle = strArticle & vbCrLf & "." & vbCrLf
+        MsgData = strArticle
     End Function
 
 End Class
