@@ -91,14 +91,13 @@ Public Class DecodeUuencode
 
     '查找所有的uu编码字串，生成附件
     Public Function DecodeUUString()
-        Dim strReg, strReg2 As String
+        Dim strReg As String
         Dim objMatch As Match
         Dim objMatches As MatchCollection
 
         Dim FileName, UuBody As String
         Dim FullFileName As String
         strReg = "begin\s*\S*\s*(?<FileName>.*?)\r\n(?<body>.*?)(\r\n\`\s*\r\nend|\r\n\s*\r\nend)"
-        strReg2 = "begin\s*\S*\s*.*?\r\n.*(\r\n\`\s*\r\nend|\r\n\s*\r\nend)"
 
         objMatches = Regex.Matches(m_RawString, strReg, RegexOptions.IgnoreCase + RegexOptions.Compiled + RegexOptions.Singleline)
         For Each objMatch In objMatches
@@ -111,7 +110,7 @@ Public Class DecodeUuencode
 
     '输入uu编码的字串，和要生成文件的全路径，生成附件
     Public Sub DecodeToFile(ByVal P_UUstring As String, ByVal p_FullFileName As String)
-        Dim strin, strOut As String
+        Dim strin As String
         Dim arrOutBuf(3), arrInBuf(2) As Byte
         Dim intOutBufPtr As Integer = 0
         Dim intEncodedLen, intLineCount As Integer

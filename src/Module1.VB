@@ -14,7 +14,7 @@ Public Module Module1
         Dim s As String = "Content-Type\s*\:\s*(?<sReturn>.*?)[\;\r\n]"
         Dim m As Match = Regex.Match(fHeader & vbCrLf, s, RegexOptions.IgnoreCase Or RegexOptions.Multiline)
         If m.Success Then
-            getContentType = m.Groups("sReturn").Value.ToString
+            getContentType = m.Groups("sReturn").Value
         Else
             getContentType = "text/plain"
         End If
@@ -27,7 +27,7 @@ Public Module Module1
         Dim m As Match
         m = Regex.Match(fHeader, s, RegexOptions.IgnoreCase Or RegexOptions.Multiline)
         If m.Success Then
-            fBoundary = m.Groups("sReturn").Value.ToString
+            fBoundary = m.Groups("sReturn").Value
         End If
         Return fBoundary
     End Function
@@ -38,7 +38,7 @@ Public Module Module1
 
         m = Regex.Match(sstrMother, sstrPattern, RegexOptions.IgnoreCase Or RegexOptions.Multiline)
         If m.Success Then
-            strResult = m.Groups("sReturn").Value.ToString
+            strResult = m.Groups("sReturn").Value
         End If
 
         Return strResult
@@ -49,7 +49,7 @@ Public Module Module1
 
         m = Regex.Match(sstrMother, sstrPattern, RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline)
         If m.Success Then
-            strResult = m.Groups("sReturn").Value.ToString
+            strResult = m.Groups("sReturn").Value
         End If
 
         Return strResult
